@@ -83,7 +83,7 @@ Public Module modPlaylistExport
         xmlOutputStream.Dispose()
         xmlOutputStream = Nothing
         Dim nPlaylistsExported As Integer = 0
-        Dim strFormat As String = getOptionString("format")
+        Dim strFormat As String = LCase(getOptionString("format"))
 
         ' Keyed by the lowercased full path, so names that differ only in case count as the same
         ' file.

@@ -79,7 +79,7 @@ Public Module modoptions
             Case "out"
                 'C:\Documents and Settings\<user>\My Documents\My Music\iTunes\PlaylistsExported\
                 Dim strInputPathAbsolute As String = System.IO.Path.GetFullPath(getOptionString("in"))
-                Return Left(strInputPathAbsolute, InStrRev(strInputPathAbsolute, "\") - 1) & "\PlaylistsExported\"
+                Return IO.Path.GetDirectoryName(strInputPathAbsolute) & "\PlaylistsExported\"
             Case "shuffle"
                 Return "4"
             Case "copysubfolder"
