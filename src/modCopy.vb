@@ -43,7 +43,7 @@ Public Module modCopy
                         IO.File.Delete(strFile)
                         nDeleted += 1
                         If getOptionString("sync") <> "" Then
-                            IO.File.AppendAllText(getOptionString("sync"), IO.Path.GetFullPath(strFile) & vbCrLf)
+                            IO.File.AppendAllText(getOptionString("sync"), IO.Path.GetFullPath(strFile) & Environment.NewLine)
                         End If
                     Catch
                         setWarning("Could not delete: " & strFile)
