@@ -38,12 +38,13 @@ Public Module modCopy
         Dim nDeleted As Integer = 0
         If IO.Directory.Exists(strCopyFolder) Then
             For Each strFile As String In IO.Directory.GetFiles(strCopyFolder, "*", IO.SearchOption.AllDirectories)
-                If Not dDestinations.ContainsKey(LCase(IO.Path.GetFullPath(strFile))) Then
+                Dim strFullPath As String = IO.Path.GetFullPath(strFile)
+                If Not dDestinations.ContainsKey(LCase(strFullPath)) Then
                     Try
                         IO.File.Delete(strFile)
                         nDeleted += 1
                         If getOptionString("sync") <> "" Then
-                            IO.File.AppendAllText(getOptionString("sync"), IO.Path.GetFullPath(strFile) & Environment.NewLine)
+                            IO.File.AppendAllText(getOptionString("sync"), strFullPath & Environment.NewLine)
                         End If
                     Catch
                         setWarning("Could not delete: " & strFile)

@@ -23,6 +23,7 @@ Public Class CopyTests
         IO.File.WriteAllText(strStray, "stray")
 
         Dim strLog As String = IO.Path.Combine(strFolder, "sync.log")
+        ResetRunState()
         SetSwitches("sync:" & strLog)
         Assert.Equal(0, Run())
 

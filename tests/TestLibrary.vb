@@ -25,14 +25,19 @@ Public Module TestLibrary
         IO.File.WriteAllText(IO.Path.Combine(strFolder, "Library.xml"), strLibrary.Replace("SONGFOLDER", strSongsFolder))
 
         dOptions.Clear()
+        ResetRunState()
+        SetSwitches("in:" & IO.Path.Combine(strFolder, "Library.xml"), "out:" & strOutFolder)
+        SetSwitches(strSwitches)
+    End Sub
+
+    ''' <summary>Clears what a run fills, as a new start of the program would have it.</summary>
+    Public Sub ResetRunState()
         ErrorMessages.Clear()
         WarningMessages.Clear()
         dMusic.Clear()
         dMusicToCopy.Clear()
         strPlaylistFile = ""
         blnQuietOutput = True
-        SetSwitches("in:" & IO.Path.Combine(strFolder, "Library.xml"), "out:" & strOutFolder)
-        SetSwitches(strSwitches)
     End Sub
 
     Public Sub SetSwitches(ParamArray strSwitches() As String)
