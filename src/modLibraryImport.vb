@@ -15,7 +15,7 @@ Public Module modLibraryImport
 
         Dim strmXSLTransform As New System.IO.MemoryStream
         Dim xmlLibrary As New Xml.XmlDocument
-        Dim xrdXsl As System.Xml.XmlReader
+        Dim xrdXsl As System.Xml.XmlReader = Nothing
         Try
             xrdXsl = System.Xml.XmlReader.Create( _
                 System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("library.xsl"), _
@@ -45,6 +45,8 @@ Public Module modLibraryImport
 
         Catch ex As Exception
             setError("Error transforming iTunes library (LibraryImport.vb).  " & vbCrLf & "  iTunes may have changed the format of the library." & vbCrLf & "  Check for a new version of the playlist exporter." & vbCrLf & ex.Message)
+            If xrdXsl IsNot Nothing Then xrdXsl.Close()
+            strmXSLTransform.Close()
             Exit Sub
         End Try
 

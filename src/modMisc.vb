@@ -23,8 +23,8 @@ Public Module modMisc
         srHelp = Nothing
         strHelp = Replace(strHelp, "%defaultinput%", getOptionDefaultValue("in"))
         strHelp = Replace(strHelp, "%defaultoutput%", getOptionDefaultValue("out"))
-        ' %exe% becomes the command line up to its first space.
-        strHelp = Replace(strHelp, "%exe%", Left(Environment.CommandLine, Environment.CommandLine.IndexOf(" ")))
+        ' %exe% becomes the program's path as it was started.
+        strHelp = Replace(strHelp, "%exe%", Environment.GetCommandLineArgs()(0))
         Console.Write(strHelp)
     End Sub
     '-------------------------------------------------------------------------------

@@ -50,7 +50,7 @@ Public Module modPlaylistExport
         Dim xTransform As New System.Xml.Xsl.XslCompiledTransform
         Dim xmlOutputStream As New System.IO.MemoryStream
         Dim docPlaylists As New System.Xml.XmlDocument
-        Dim myReader As XmlReader
+        Dim myReader As XmlReader = Nothing
 
         Try
             ' The embedded "playlists.xsl" must produce playlist elements with a Name attribute
@@ -73,6 +73,8 @@ Public Module modPlaylistExport
             setError("Error transforming iTunes Playlists (PlaylistExport.vb).  " & vbCrLf & _
                      "  iTunes may have changed the format of the library." & vbCrLf & _
                      "  Check for a new version of the playlist exporter." & vbCrLf & ex.Message)
+            If myReader IsNot Nothing Then myReader.Close()
+            xmlOutputStream.Close()
             Exit Sub
         End Try
 
@@ -158,7 +160,7 @@ Public Module modPlaylistExport
                         Dim settings As New System.Xml.XmlWriterSettings()
                         settings.Indent = True
 
-                        Dim writerPlaylist As XmlWriter
+                        Dim writerPlaylist As XmlWriter = Nothing
                         Try
                             writerPlaylist = XmlWriter.Create(strPlaylistFilenameWithExtension, settings)
                             writerPlaylist.WriteStartDocument()
@@ -193,10 +195,16 @@ Public Module modPlaylistExport
                             writerPlaylist.WriteEndDocument()
                             writerPlaylist.Flush()
                             writerPlaylist.Close()
-                        Catch
-                            Console.WriteLine("Error writing playlist.  Another program may have the file open: " & vbCrLf & _
-                                              "  " & strPlaylistFilenameWithExtension)
+                        Catch ex As Exception
+                            setError("Error writing playlist:" & vbCrLf & _
+                                     "  " & strPlaylistFilenameWithExtension & vbCrLf & "  " & ex.Message)
                         Finally
+                            ' Closed on the error path too, so the file is released with what was
+                            ' written; a failure to close is part of the error reported above.
+                            Try
+                                If writerPlaylist IsNot Nothing Then writerPlaylist.Close()
+                            Catch
+                            End Try
                             writerPlaylist = Nothing
                         End Try
                         settings = Nothing
@@ -206,7 +214,7 @@ Public Module modPlaylistExport
                         'FORMAT M3U
                     Case "m3u", "m3ue", "m3u8", "m3u8e"
 
-                        Dim FOut As System.IO.StreamWriter
+                        Dim FOut As System.IO.StreamWriter = Nothing
                         Dim strPlaylistFilenameWithExtension As String = strPlaylistFilenameAbsolute & ".m3u"
 
                         Try
@@ -249,10 +257,15 @@ Public Module modPlaylistExport
                             Next songIndex 'next song in this playlist
                             FOut.Close()
 
-                        Catch
-                            Console.WriteLine("Error writing playlist.  Another program may have the file open: " & vbCrLf & _
-                                              "  " & strPlaylistFilenameWithExtension)
+                        Catch ex As Exception
+                            setError("Error writing playlist:" & vbCrLf & _
+                                     "  " & strPlaylistFilenameWithExtension & vbCrLf & "  " & ex.Message)
                         Finally
+                            ' Closed on the error path too, as the WPL writer above.
+                            Try
+                                If FOut IsNot Nothing Then FOut.Close()
+                            Catch
+                            End Try
                             FOut = Nothing
                         End Try
 

@@ -46,9 +46,9 @@ Public Module modoptions
     ''' <returns>int value or the default value</returns>
     Public Function getOptionInt(ByVal strOptionName As String) As Integer
         Dim strTemp As String = (getOption(strOptionName))
-        ' A missing, bare or non-numeric value falls back to the default, so "/shuffle" and
-        ' "/shuffle:x" both give 4.
-        If IsNumeric(strTemp) Then
+        ' A missing, bare or non-numeric value, or one beyond the Integer range, falls back to
+        ' the default, so "/shuffle" and "/shuffle:x" both give 4.
+        If IsNumeric(strTemp) AndAlso Math.Abs(CDbl(strTemp)) <= Integer.MaxValue Then
             Return CInt(strTemp)
         Else
             Return CInt(getOptionDefaultValue(strOptionName))
