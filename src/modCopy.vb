@@ -35,6 +35,7 @@ Public Module modCopy
         If getOptionExists("sync") = False Then Exit Sub
 
         Dim strCopyFolder As String = strOutputFolderAbsolute & getOptionDefaultValue("copySubFolder")
+        Dim strSyncLog As String = getOptionString("sync")
         Dim nDeleted As Integer = 0
         If IO.Directory.Exists(strCopyFolder) Then
             For Each strFile As String In IO.Directory.GetFiles(strCopyFolder, "*", IO.SearchOption.AllDirectories)
@@ -43,8 +44,8 @@ Public Module modCopy
                     Try
                         IO.File.Delete(strFile)
                         nDeleted += 1
-                        If getOptionString("sync") <> "" Then
-                            IO.File.AppendAllText(getOptionString("sync"), strFullPath & Environment.NewLine)
+                        If strSyncLog <> "" Then
+                            IO.File.AppendAllText(strSyncLog, strFullPath & Environment.NewLine)
                         End If
                     Catch
                         setWarning("Could not delete: " & strFile)
