@@ -12,7 +12,7 @@ Public Module modErrorChecking
 
         'check the input file
         If IO.File.Exists(strItunesLibrary) = False Then
-            'the playlist file doesn't exist.
+            'the library file doesn't exist.
             'tell the user this is an error
             setError("Cannot find the iTunes Library. Check the filename/permissions & try again")
         End If

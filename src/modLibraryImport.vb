@@ -8,7 +8,7 @@ Public Module modLibraryImport
         If blnQuietOutput = False Then Console.Write("Loading {0,-51} ", "Library")
 
 
-        Dim sxl As New Xml.Xsl.XslCompiledTransform()
+        Dim xslTransform As New Xml.Xsl.XslCompiledTransform()
 
         '-------------------------------------------------------------------------------
         'transform library
@@ -21,11 +21,11 @@ Public Module modLibraryImport
                 System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("library.xsl"), _
                 New Xml.XmlReaderSettings())
 
-            sxl.Load(xrdXsl)
+            xslTransform.Load(xrdXsl)
             ' DTDs are ignored and no resolver is set, so a DOCTYPE in the library is skipped
             ' rather than fetched or processed.
             Using xrdLibrary As System.Xml.XmlReader = System.Xml.XmlReader.Create(strItunesLibrary, New Xml.XmlReaderSettings With {.DtdProcessing = Xml.DtdProcessing.Ignore, .XmlResolver = Nothing})
-                sxl.Transform(New System.Xml.XPath.XPathDocument(xrdLibrary), Nothing, strmXSLTransform)
+                xslTransform.Transform(New System.Xml.XPath.XPathDocument(xrdLibrary), Nothing, strmXSLTransform)
             End Using
             ' Rewind so Load reads the transformed XML from the start; WriteTo copies the whole
             ' buffer regardless of position.
@@ -34,10 +34,10 @@ Public Module modLibraryImport
 
             'write the transformed document to disk for debugging
             If getOptionExists("kt") Then
-                Dim fiIn As New IO.FileStream(strOutputFolderAbsolute & "LibraryTransformed.xml", IO.FileMode.Create)
-                strmXSLTransform.WriteTo(fiIn)
-                fiIn.Close()
-                fiIn = Nothing
+                Dim fsTransformed As New IO.FileStream(strOutputFolderAbsolute & "LibraryTransformed.xml", IO.FileMode.Create)
+                strmXSLTransform.WriteTo(fsTransformed)
+                fsTransformed.Close()
+                fsTransformed = Nothing
             End If
 
             'load the transformed iTunes document
@@ -55,7 +55,7 @@ Public Module modLibraryImport
         xrdXsl = Nothing
 
         'clear variables
-        sxl = Nothing
+        xslTransform = Nothing
         strmXSLTransform.Close()
         strmXSLTransform.Dispose()
         strmXSLTransform = Nothing
@@ -64,11 +64,11 @@ Public Module modLibraryImport
         'load the library into the Library dictionary
 
         Dim nodLibSong As System.Xml.XmlNode
-        Dim strAllowedFiles() As String = getOptionString("excludeType").Split(";")
+        Dim strExcludedTypes() As String = getOptionString("excludeType").Split(";")
         ' Both lists are split even when the option is absent; strStars is only read when /STARS
         ' is present.
         Dim strStars() As String = getOptionString("stars").Split(";")
-        Dim blnExtensionMatch As Boolean
+        Dim blnRatingMatch As Boolean
         Dim strRating As String
         Dim x As Integer
 
@@ -116,8 +116,8 @@ Public Module modLibraryImport
                     ' The extension is the text after the last dot, lowercased; a path with no dot
                     ' yields the whole path. Any exact match with an /excludeType entry excludes
                     ' the song, so only lowercase entries can match.
-                    For x = 0 To UBound(strAllowedFiles)
-                        If strExtension = strAllowedFiles(x) Then
+                    For x = 0 To UBound(strExcludedTypes)
+                        If strExtension = strExcludedTypes(x) Then
                             objMusicInfo.IncludeSong = False
                         End If
                     Next
@@ -139,7 +139,7 @@ Public Module modLibraryImport
                 '-------------------------------------------------------------------------------
                 'if using stars to filter out songs, see if any apply to this song.
                 If getOptionExists("stars") And objMusicInfo.IncludeSong Then
-                    blnExtensionMatch = False
+                    blnRatingMatch = False
                     strRating = getAttribute(nodLibSong, "Rating")
                     If strRating = "" Then strRating = "0"
                     ' Each /STARS value is scaled by 20 and compared as text with the rating, e.g.
@@ -149,11 +149,11 @@ Public Module modLibraryImport
                         'ratings are 5 = 100, 4=80, 3=60, 2=40, 1=20
                         If CStr(CDbl(strStars(x)) * 20) = strRating Then
                             'rating match is found.  check the rest of the song options.
-                            blnExtensionMatch = True
+                            blnRatingMatch = True
                             Exit For
                         End If
                     Next x
-                    If blnExtensionMatch = False Then
+                    If blnRatingMatch = False Then
                         'no rating match
                         objMusicInfo.IncludeSong = False
                     End If
@@ -185,7 +185,7 @@ Public Module modLibraryImport
         'clear variables
         objMusicInfo = Nothing
         nodLibSong = Nothing
-        strAllowedFiles = Nothing
+        strExcludedTypes = Nothing
         xmlLibrary = Nothing
 
         If blnQuietOutput = False Then
@@ -322,11 +322,11 @@ Public Module modLibraryImport
         'break the files into arrays.
         Dim strMy() As String = Mid$(strMyPath, iAnchor).Split("\")
         Dim strRel() As String = Mid$(strRelativeTo, iAnchor).Split("\")
-        Dim lngMin As Integer = UBound(strMy)
+        Dim iMin As Integer = UBound(strMy)
 
-        If UBound(strRel) < lngMin Then lngMin = UBound(strRel)
+        If UBound(strRel) < iMin Then iMin = UBound(strRel)
 
-        For iPos = 0 To lngMin
+        For iPos = 0 To iMin
             If LCase(strRel(iPos)) <> LCase$(strMy(iPos)) Then Exit For
         Next
         Dim iUndo As Integer

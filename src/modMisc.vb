@@ -29,14 +29,14 @@ Public Module modMisc
     End Sub
     '-------------------------------------------------------------------------------
     Public Sub displayInfo()
-        Dim srHelp As New System.IO.StreamReader( _
+        Dim srInfo As New System.IO.StreamReader( _
             System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("info.txt"))
 
-        Dim strInfo As String = srHelp.ReadToEnd()
+        Dim strInfo As String = srInfo.ReadToEnd()
 
-        srHelp.Close()
-        srHelp.Dispose()
-        srHelp = Nothing
+        srInfo.Close()
+        srInfo.Dispose()
+        srInfo = Nothing
         Console.Write(strInfo)
     End Sub
     '-------------------------------------------------------------------------------

@@ -9,7 +9,6 @@ Public Module modPlaylistExport
     ''' and add songs to dMusicToCopy if the user wants to copy files later
     ''' </summary>
     Public Sub PlaylistExport()
-        Dim xmlItunesFile As New System.Xml.XmlDocument
         Dim playlistArray As New ArrayList()
 
         'If there is a list specified on the command line, load the array
@@ -67,7 +66,7 @@ Public Module modPlaylistExport
             ' Rewind after the transform has written, or Load would start reading at the end of
             ' the stream.
             xmlOutputStream.Seek(0, IO.SeekOrigin.Begin)
-            xmlItunesFile.Load(xmlOutputStream)
+            docPlaylists.Load(xmlOutputStream)
         Catch ex As Exception
             ' Any failure here stops the whole export before any playlist file is written.
             setError("Error transforming iTunes Playlists (PlaylistExport.vb).  " & vbCrLf & _
@@ -90,18 +89,18 @@ Public Module modPlaylistExport
         ' Keyed by the lowercased full path, so names that differ only in case count as the same
         ' file.
         Dim dPlaylistFilenameCount As New Dictionary(Of String, Integer)
-        Dim n As Xml.XmlNode
-        Dim nSongs As Xml.XmlNode
+        Dim nodPlaylist As Xml.XmlNode
+        Dim nodSongID As Xml.XmlNode
         Dim playlistSongs As ArrayList
 
-        For Each n In xmlItunesFile.SelectNodes("//playlist")
+        For Each nodPlaylist In docPlaylists.SelectNodes("//playlist")
 
             Dim fPlaylistOK As Boolean = False
             'Determine if this playlist is one we want (everything or one in the array)
             'If user did not specify any playlists to export, out them all
             If playlistArray.Count > 0 Then
                 For i = 0 To playlistArray.Count - 1
-                    If LCase(n.Attributes.GetNamedItem("Name").InnerText) = LCase(playlistArray.Item(i)) Then
+                    If LCase(nodPlaylist.Attributes.GetNamedItem("Name").InnerText) = LCase(playlistArray.Item(i)) Then
                         fPlaylistOK = True
                     End If
                 Next
@@ -112,10 +111,10 @@ Public Module modPlaylistExport
             If fPlaylistOK Then
 
                 If Not blnQuietOutput Then
-                    Console.Write("Exporting Playlist {0,-42} --> ", n.Attributes.GetNamedItem("Name").InnerText)
+                    Console.Write("Exporting Playlist {0,-42} --> ", nodPlaylist.Attributes.GetNamedItem("Name").InnerText)
                 End If
 
-                Dim strPlaylistFilenameAbsolute As String = n.Attributes.GetNamedItem("Name").InnerText
+                Dim strPlaylistFilenameAbsolute As String = nodPlaylist.Attributes.GetNamedItem("Name").InnerText
 
                 'Convert filename to acceptable named (no invalid filesystem characters)
                 For Each chr As Char In IO.Path.GetInvalidFileNameChars() 'remove illegal characters
@@ -142,8 +141,8 @@ Public Module modPlaylistExport
 
                 playlistSongs = New ArrayList()
 
-                For Each nSongs In n.SelectNodes("songs/SongID")
-                    playlistSongs.Add(nSongs.InnerText)
+                For Each nodSongID In nodPlaylist.SelectNodes("songs/SongID")
+                    playlistSongs.Add(nodSongID.InnerText)
                 Next
 
                 'Shuffle the songs order of the array if the user specified the option
@@ -167,7 +166,7 @@ Public Module modPlaylistExport
                             writerPlaylist.WriteStartElement("smil")
                             writerPlaylist.WriteStartElement("head")
                             writerPlaylist.WriteElementString("author", "iTunes Playlist Exporter")
-                            writerPlaylist.WriteElementString("title", n.Attributes.GetNamedItem("Name").InnerText)
+                            writerPlaylist.WriteElementString("title", nodPlaylist.Attributes.GetNamedItem("Name").InnerText)
                             writerPlaylist.WriteEndElement()
                             writerPlaylist.WriteStartElement("body")
                             writerPlaylist.WriteStartElement("seq")
@@ -288,11 +287,11 @@ Public Module modPlaylistExport
                 If Not blnQuietOutput Then Console.WriteLine("{0,7} songs", nSongsInPlaylist)
                 nPlaylistsExported += 1
             End If 'endif fPlaylistOK
-        Next n 'next playlist
+        Next nodPlaylist 'next playlist
         dPlaylistFilenameCount = Nothing
-        xmlItunesFile = Nothing
-        n = Nothing
-        nSongs = Nothing
+        docPlaylists = Nothing
+        nodPlaylist = Nothing
+        nodSongID = Nothing
         playlistSongs = Nothing
         playlistArray = Nothing
 
@@ -358,10 +357,10 @@ Public Module modPlaylistExport
     ''' Shuffle the array
     ''' </summary>
     ''' <param name="myArrayList">ArrayList object passed by reference to be shuffled</param>
-    ''' <param name="i">how many times to shuffle</param>
-    Public Sub shuffle(ByRef myArrayList As ArrayList, Optional ByVal i As Integer = 1)
+    ''' <param name="nPasses">how many times to shuffle</param>
+    Public Sub shuffle(ByRef myArrayList As ArrayList, Optional ByVal nPasses As Integer = 1)
         ' A pass count below 1 leaves the list untouched.
-        If i < 1 Then Exit Sub
+        If nPasses < 1 Then Exit Sub
         Dim tmpArray As New ArrayList
         Dim randomNumberIndex As Integer
         Dim RandomNumberObject As New Random
@@ -374,8 +373,8 @@ Public Module modPlaylistExport
             myArrayList.RemoveAt(randomNumberIndex)
         End While
 
-        ' Each extra pass reshuffles the previous result, so i = 4 gives four passes.
-        If i > 1 Then shuffle(tmpArray, i - 1)
+        ' Each extra pass reshuffles the previous result, so nPasses = 4 gives four passes.
+        If nPasses > 1 Then shuffle(tmpArray, nPasses - 1)
         ' ByRef is needed because the caller receives a new list. The list that was passed in has
         ' been emptied.
         myArrayList = tmpArray
