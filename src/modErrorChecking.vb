@@ -239,7 +239,7 @@ Public Module modErrorChecking
     '-------------------------------------------------------------------------------
     Public Sub printWarnings()
         'output warnings caught during passing of command line arguments
-        If WarningMessages.Count > 0 And (getOptionExists("q") = True) = False And getOptionExists("nowarn") = False Then
+        If WarningMessages.Count > 0 And getOptionExists("q") = False And getOptionExists("nowarn") = False Then
             Console.WriteLine(vbCrLf & "WARNING(S):")
             Console.ForegroundColor = ConsoleColor.DarkYellow
             For x As Integer = 0 To WarningMessages.Count - 1

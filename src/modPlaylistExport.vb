@@ -1,5 +1,4 @@
 Imports System.Xml
-Imports System.Xml.Xsl
 
 
 Public Module modPlaylistExport
@@ -118,8 +117,7 @@ Public Module modPlaylistExport
 
                 'Convert filename to acceptable named (no invalid filesystem characters)
                 For Each chr As Char In IO.Path.GetInvalidFileNameChars() 'remove illegal characters
-                    Dim strDeleteCharacterSillyVBCompiler As String = CStr(chr)
-                    strPlaylistFilenameAbsolute = Replace(strPlaylistFilenameAbsolute, strDeleteCharacterSillyVBCompiler, "_")
+                    strPlaylistFilenameAbsolute = Replace(strPlaylistFilenameAbsolute, chr, "_")
                 Next
 
                 'don't allow two backslashes in a row (e.g. playlist in subfolder)
@@ -223,8 +221,7 @@ Public Module modPlaylistExport
                             ' default encoding.
                             If InStr(strFormat, "8") > 0 Then
                                 strPlaylistFilenameWithExtension = strPlaylistFilenameAbsolute & ".m3u8"
-                                Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-                                FOut = New System.IO.StreamWriter(strPlaylistFilenameWithExtension, False, encoding)
+                                FOut = New System.IO.StreamWriter(strPlaylistFilenameWithExtension, False, System.Text.Encoding.UTF8)
                             Else
                                 FOut = New System.IO.StreamWriter(strPlaylistFilenameWithExtension)
                             End If
@@ -241,7 +238,7 @@ Public Module modPlaylistExport
                                     If (strFormat = "m3ue") Or (strFormat = "m3u8e") Then
                                         'write extended track info (song length, artist, title)
                                         FOut.WriteLine("#EXTINF:" & _
-                                                       CInt(CInt(dMusic.Item(strSongID).TrackLength)) & ", " & _
+                                                       CInt(dMusic.Item(strSongID).TrackLength) & ", " & _
                                                        dMusic.Item(strSongID).Artist & " - " & _
                                                        dMusic.Item(strSongID).TrackTitle)
                                     End If
@@ -368,7 +365,7 @@ Public Module modPlaylistExport
         While myArrayList.Count > 0
             ' Next(1, Count + 1) returns 1..Count; subtracting 1 gives a valid index from 0 to
             ' Count - 1.
-            randomNumberIndex = CInt(RandomNumberObject.Next(1, myArrayList.Count + 1)) - 1
+            randomNumberIndex = RandomNumberObject.Next(1, myArrayList.Count + 1) - 1
             tmpArray.Add(myArrayList.Item(randomNumberIndex))
             myArrayList.RemoveAt(randomNumberIndex)
         End While

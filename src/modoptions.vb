@@ -36,7 +36,7 @@ Public Module modoptions
 			End If
 		Next i
 
-        Return (fReturn)
+        Return fReturn
     End Function
     ''' <summary>
     ''' Returns the named option as a int.
@@ -45,7 +45,7 @@ Public Module modoptions
     ''' <param name="strOptionName">command line option (e.g. out)</param>
     ''' <returns>int value or the default value</returns>
     Public Function getOptionInt(ByVal strOptionName As String) As Integer
-        Dim strTemp As String = (getOption(strOptionName))
+        Dim strTemp As String = getOption(strOptionName)
         ' A missing, bare or non-numeric value, or one beyond the Integer range, falls back to
         ' the default, so "/shuffle" and "/shuffle:x" both give 4.
         If IsNumeric(strTemp) AndAlso Math.Abs(CDbl(strTemp)) <= Integer.MaxValue Then
@@ -55,7 +55,7 @@ Public Module modoptions
         End If
     End Function
     Public Function getOptionString(ByVal strOptionName As String) As String
-        Dim strTemp As String = (getOption(strOptionName))
+        Dim strTemp As String = getOption(strOptionName)
         ' An empty value, as from a bare "/out", is treated the same as an absent switch.
         If strTemp = "" Then
             strTemp = getOptionDefaultValue(strOptionName)
